@@ -235,7 +235,7 @@ Namespace Cybevex.MembershipSecurity
             If buId = Guid.Empty Then ' ix Business Unit ID not found . no matching groups so user not allowed to log in
 
                 If userExists Then
-                    UserController.Delete(iUser.UserGuid)
+                    UserController.Delete(mUser.UserGuid)
                     iUser = Nothing
                 End If
 
