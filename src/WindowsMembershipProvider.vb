@@ -13,6 +13,7 @@ Namespace Cybevex.MembershipSecurity
     ''' </summary>
     Public Class WindowsMembershipProvider
         Inherits Cybevex.MembershipSecurity.InfinitiMembershipProviderBase
+        Implements IWinMembershipProvider
 
         Private m_KeepDomain As Boolean = False
 
@@ -332,7 +333,7 @@ Namespace Cybevex.MembershipSecurity
         ''' Gets current username of the active directory
         ''' </summary>
         ''' <returns>String</returns>
-        Public Function GetUserName() As String
+        Public Function GetUserName() As String Implements IWinMembershipProvider.GetUserName
             Dim tmp As String = Nothing
             ' Only the full user name is kept. The domain and short name come back through
             ' temporaries and are discarded.
