@@ -351,7 +351,8 @@ Namespace Cybevex.MembershipSecurity
             Dim dUser As String = HttpContext.Current.Request.ServerVariables("LOGON_USER")
 
             If dUser.Length > 0 Then
-                domain = dUser.Substring(0, dUser.IndexOf("\"))
+                ' A login without "\" has no domain; the whole login is the user name.
+                domain = dUser.Substring(0, Math.Max(dUser.IndexOf("\"), 0))
                 userName = dUser.Substring(dUser.IndexOf("\") + 1)
             Else
                 domain = ""
@@ -403,8 +404,6 @@ Namespace Cybevex.MembershipSecurity
         Private Function GetPrimaryGroup(ByVal domain As String, ByVal primaryGroupId As Integer, ByVal objectSid() As Byte) As String
             Dim strSid As New StringBuilder()
             Dim i As Integer
-            Dim dirEntry As DirectoryEntry
-            Dim search As DirectorySearcher
             ' Indexes 0 to Length-5 copy every byte except the last four.
             For i = 0 To objectSid.Length - 5 Step 1
                 strSid.AppendFormat("\{0:x2}", objectSid(i))
@@ -415,18 +414,17 @@ Namespace Cybevex.MembershipSecurity
                 primaryGroupId = primaryGroupId >> 8
             Next
 
-            dirEntry = New DirectoryEntry("LDAP://" & domain)
-            search = New DirectorySearcher(dirEntry)
+            Using dirEntry As New DirectoryEntry("LDAP://" & domain), search As New DirectorySearcher(dirEntry)
+                search.SearchScope = SearchScope.Subtree
+                ' Referrals are followed so objects held in other domains of the directory can be
+                ' found.
+                search.ReferralChasing = ReferralChasingOption.All
 
-            search.SearchScope = SearchScope.Subtree
-            ' Referrals are followed so objects held in other domains of the directory can be
-            ' found.
-            search.ReferralChasing = ReferralChasingOption.All
+                search.Filter = "(&(objectCategory=Group)(objectSID=" & strSid.ToString() & "))"
+                search.PropertiesToLoad.Add("cn")
 
-            search.Filter = "(&(objectCategory=Group)(objectSID=" & strSid.ToString() & "))"
-            search.PropertiesToLoad.Add("cn")
-
-            Return search.FindOne().Properties("cn")(0).ToString
+                Return search.FindOne().Properties("cn")(0).ToString
+            End Using
         End Function
 
         ''' <summary>
@@ -439,27 +437,26 @@ Namespace Cybevex.MembershipSecurity
             ' The name is escaped so characters such as "*", "(", ")" and "\" in it cannot change
             ' the filter.
             Dim filter As String = String.Format("(&(ObjectClass=person)(sAMAccountName={0}))", EscapeValue(adsName))
-            Dim dirEntry As New DirectoryEntry("LDAP://" & domain)
-            Dim search As New DirectorySearcher(dirEntry)
+            Using dirEntry As New DirectoryEntry("LDAP://" & domain), search As New DirectorySearcher(dirEntry)
+                search.SearchScope = SearchScope.Subtree
+                search.ReferralChasing = ReferralChasingOption.All
 
-            search.SearchScope = SearchScope.Subtree
-            search.ReferralChasing = ReferralChasingOption.All
+                search.Filter = filter
+                ' Only the properties loaded here are present on the result. Any attribute
+                ' ValidateUser reads must also be added here.
+                search.PropertiesToLoad.Add("cn")
+                search.PropertiesToLoad.Add("memberof")
 
-            search.Filter = filter
-            ' Only the properties loaded here are present on the result. Any attribute
-            ' ValidateUser reads must also be added here.
-            search.PropertiesToLoad.Add("cn")
-            search.PropertiesToLoad.Add("memberof")
+                search.PropertiesToLoad.Add("objectSid")
+                search.PropertiesToLoad.Add("PrimaryGroupID")
 
-            search.PropertiesToLoad.Add("objectSid")
-            search.PropertiesToLoad.Add("PrimaryGroupID")
+                search.PropertiesToLoad.Add("givenName")
+                search.PropertiesToLoad.Add("SN")
+                search.PropertiesToLoad.Add("displayName")
+                search.PropertiesToLoad.Add("mail")
 
-            search.PropertiesToLoad.Add("givenName")
-            search.PropertiesToLoad.Add("SN")
-            search.PropertiesToLoad.Add("displayName")
-            search.PropertiesToLoad.Add("mail")
-
-            Return search.FindOne()
+                Return search.FindOne()
+            End Using
         End Function
 
         ''' <summary>
@@ -471,21 +468,20 @@ Namespace Cybevex.MembershipSecurity
         ''' <returns>ResultPorpertyValueCollection containing active directory object</returns>
         Private Function GetADsObject(ByVal ADsType As String, ByVal domain As String, ByVal ADsName As String) As ResultPropertyValueCollection
             Dim filter As String = String.Format("(&(ObjectClass={0})(sAMAccountName={1}))", ADsType, EscapeValue(ADsName))
-            Dim dirEntry As New DirectoryEntry("LDAP://" & domain)
-            Dim search As New DirectorySearcher(dirEntry)
+            Using dirEntry As New DirectoryEntry("LDAP://" & domain), search As New DirectorySearcher(dirEntry)
+                search.SearchScope = SearchScope.Subtree
+                search.ReferralChasing = ReferralChasingOption.All
+                search.Filter = filter
+                search.PropertiesToLoad.Add("cn")
+                search.PropertiesToLoad.Add("memberof")
+                Dim results As SearchResult = search.FindOne
 
-            search.SearchScope = SearchScope.Subtree
-            search.ReferralChasing = ReferralChasingOption.All
-            search.Filter = filter
-            search.PropertiesToLoad.Add("cn")
-            search.PropertiesToLoad.Add("memberof")
-            Dim results As SearchResult = search.FindOne
+                ' Only the group's own memberOf values are returned for the next level of recursion.
+                ' Nothing ends that branch.
+                If Not (results Is Nothing) Then Return results.Properties("MemberOf")
 
-            ' Only the group's own memberOf values are returned for the next level of recursion.
-            ' Nothing ends that branch.
-            If Not (results Is Nothing) Then Return results.Properties("MemberOf")
-
-            Return Nothing
+                Return Nothing
+            End Using
         End Function
 
         ''' <summary>

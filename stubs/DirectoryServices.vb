@@ -17,13 +17,16 @@ Namespace System.DirectoryServices
     End Enum
 
     ''' <summary>
-    ''' The directory server of an "LDAP://host" path, on port 389.
+    ''' The directory server of an "LDAP://host" path, on port 389. "LDAP://" alone is this
+    ''' machine's directory, as a path without a server names the machine's own domain.
     ''' </summary>
     Public Class DirectoryEntry
+        Inherits ComponentModel.Component
+
         Friend ReadOnly Host As String
 
         Public Sub New(ByVal path As String)
-            Host = path.Substring("LDAP://".Length)
+            Host = If(path.Length > "LDAP://".Length, path.Substring("LDAP://".Length), "localhost")
         End Sub
     End Class
 
@@ -31,6 +34,8 @@ Namespace System.DirectoryServices
     ''' Searches the server from its default search base (an empty base DN).
     ''' </summary>
     Public Class DirectorySearcher
+        Inherits ComponentModel.Component
+
         Private ReadOnly m_Entry As DirectoryEntry
 
         Public Property SearchScope As SearchScope
