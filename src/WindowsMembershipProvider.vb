@@ -182,7 +182,6 @@ Namespace Cybevex.MembershipSecurity
         End Sub
 
         Public Overrides Function ValidateUser(ByVal username As String, ByVal password As String) As Boolean
-            Dim sValues(0) As String
             Dim userdomain As String
             Dim domainUser As String
             Dim updateStatus As Boolean
@@ -190,9 +189,6 @@ Namespace Cybevex.MembershipSecurity
             Dim sMemberOf As New List(Of String)
             Dim buId As Guid = Guid.Empty
             Dim mResult As SearchResult
-            Dim mPrimaryGroup As String
-
-            sValues(0) = "memberOf"
 
             userdomain = Nothing
             domainUser = Nothing
@@ -228,7 +224,7 @@ Namespace Cybevex.MembershipSecurity
             Next
 
             'Load the user object
-            Dim iUser As New Cybevex.DataObjects.User(ConfigurationManager.ConnectionStrings("ConnectionString").ConnectionString, "SQL")
+            Dim iUser As Cybevex.DataObjects.User
             Dim mUser As Cybevex.Model.User = UserController.FindUserByUsername(domainUser)
             Dim userExists As Boolean = Not mUser Is Nothing
             ' A user with no mapped group is refused. Any existing local account is removed, so
@@ -237,7 +233,6 @@ Namespace Cybevex.MembershipSecurity
 
                 If userExists Then
                     UserController.Delete(mUser.UserGuid)
-                    iUser = Nothing
                 End If
 
                 ' reject user
