@@ -11,7 +11,7 @@ namespace Cybevex.MembershipSecurity
         void Start(Guid businessUnitGuid);
 
         /// <summary>
-        /// Synchronise a particualar user in a business unit
+        /// Synchronise a particular user in a business unit
         /// </summary>
         void SingleStart(Guid businessUnitGuid, string userName);
 
