@@ -269,12 +269,12 @@ Namespace Cybevex.MembershipSecurity
             'Check if user groups need to be added or removed
             For Each g As Group In allGroups
                 If IsMember(sMemberOf, g.Name) Then
-                    If iUser.UserGroups((g.GroupId).ToString) Is Nothing Then
-                        iUser.SubscribeUserGroup((g.GroupId).ToString, False)
+                    If iUser.UserGroups(g.GroupId.ToString) Is Nothing Then
+                        iUser.SubscribeUserGroup(g.GroupId.ToString, False)
                     End If
                 Else
-                    If iUser.UserGroups((g.GroupId).ToString) IsNot Nothing Then
-                        iUser.UnsubscribeUserGroup((g.GroupId).ToString)
+                    If iUser.UserGroups(g.GroupId.ToString) IsNot Nothing Then
+                        iUser.UnsubscribeUserGroup(g.GroupId.ToString)
                     End If
                 End If
             Next
@@ -377,7 +377,7 @@ Namespace Cybevex.MembershipSecurity
                     s = adGroups(i)
                     ' Only the first part of the distinguished name is kept.
                     ' "CN=Sales,OU=Groups,DC=example,DC=com" gives "Sales".
-                    sResult = Left(s, (InStr(s, ",") - 1))
+                    sResult = Left(s, InStr(s, ",") - 1)
                     sResult = sResult.Replace("CN=", "")
                     ' Skipping groups already in the list prevents endless recursion when groups
                     ' nest each other, and keeps duplicates out. This check is case-sensitive.
@@ -400,11 +400,11 @@ Namespace Cybevex.MembershipSecurity
             Dim strSid As New StringBuilder()
             Dim i As Integer
             ' Indexes 0 to Length-5 copy every byte except the last four.
-            For i = 0 To objectSid.Length - 5 Step 1
+            For i = 0 To objectSid.Length - 5
                 strSid.AppendFormat("\{0:x2}", objectSid(i))
             Next
             ' primaryGroupId 513 (0x201) appends "\01\02\00\00".
-            For i = 0 To 3 Step 1
+            For i = 0 To 3
                 strSid.AppendFormat("\{0:x2}", primaryGroupId And &HFF)
                 primaryGroupId = primaryGroupId >> 8
             Next
