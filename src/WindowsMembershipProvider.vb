@@ -460,7 +460,7 @@ Namespace Cybevex.MembershipSecurity
         ''' <param name="ADsType">Active Directory Type e.g. user, group</param>
         ''' <param name="domain">Domain</param>
         ''' <param name="ADsName">Username</param>
-        ''' <returns>ResultPorpertyValueCollection containing active directory object</returns>
+        ''' <returns>ResultPropertyValueCollection containing active directory object</returns>
         Private Function GetADsObject(ByVal ADsType As String, ByVal domain As String, ByVal ADsName As String) As ResultPropertyValueCollection
             Dim filter As String = String.Format("(&(ObjectClass={0})(sAMAccountName={1}))", ADsType, EscapeValue(ADsName))
             Using dirEntry As New DirectoryEntry("LDAP://" & domain), search As New DirectorySearcher(dirEntry)
