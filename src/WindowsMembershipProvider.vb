@@ -329,11 +329,11 @@ Namespace Cybevex.MembershipSecurity
         ''' </summary>
         ''' <returns>String</returns>
         Public Function GetUserName() As String Implements IWinMembershipProvider.GetUserName
-            Dim tmp As String = Nothing
+            Dim domainUser As String = Nothing
             ' Only the full user name is kept. The domain and short name come back through
             ' temporaries and are discarded.
-            GetUserName("", "", tmp)
-            Return tmp
+            GetUserName("", "", domainUser)
+            Return domainUser
         End Function
 
         ''' <summary>
